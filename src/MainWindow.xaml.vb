@@ -110,6 +110,11 @@ Public Class MainWindow
     End Sub
 
     Sub KeyLayoutLoad()
+        ArrayKeyName = KeyNameList(keyboardLayout)
+    End Sub
+
+    Shared Function KeyNameList(keyboardLayout As String) As String()
+        Dim ArrayKeyName() As String = Nothing
         If keyboardLayout = "qwerty" Then
             ArrayKeyName = New String() {"", "a", "b", "c", "d", "e", "f", "g", "h", "i", "j", "k", "l", "m", "n", "o", "p", "q", "r", "s", "t", "u", "v", "w", "x", "y", "z", "1", "2", "3", "4", "5", "6", "7", "8", "9", "0", "ESC", "Space", "Tab", "L-Shift", "R-Shift", "L-Ctrl", "R-Ctrl", "L-Alt", "R-Alt", "Up", "Left", "Down", "Right", "BS", "DEL", "Enter", "F1", "F2", "F3", "F4", "F5", "F6", "F7", "F8", "F9", "F10", "F11", "F12", ",", "-", ".", "/", "Channel", "L-Option", "R-Option", ";", ":", "L-Click", "M-Click", "R-Click", "WheelFwd", "WheelBwd", "CapsLock", "[", "]", "<", ">", "+", "\", "INS", "Home", "End", "PageUp", "PageDown", "="}
         Else
@@ -125,7 +130,8 @@ Public Class MainWindow
                 End If
             End If
         End If
-    End Sub
+        Return ArrayKeyName
+    End Function
 
     Sub KeyInitialize()
 
