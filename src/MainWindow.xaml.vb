@@ -28,6 +28,7 @@ Public Class MainWindow
     Dim communicationWait As Integer
     Dim avrdudeWait As Integer = 2000
     Dim fixedComPort As String = ""
+    Dim officialSite As String = "https://vendor.example"
     Dim ArrayKeyButton() As Button
     Dim ArrayFunction() As String
     Dim ArrayKeyName() As String
@@ -96,6 +97,9 @@ Public Class MainWindow
             If configHeader = "comPort" Then
                 fixedComPort = configData
             End If
+            If configHeader = "site" Then
+                officialSite = configData
+            End If
         Loop
         sr.Close()
     End Sub
@@ -106,6 +110,7 @@ Public Class MainWindow
         sw.WriteLine("comWait:" & communicationWait)
         sw.WriteLine("avrWait:" & avrdudeWait)
         sw.WriteLine("comPort:" + fixedComPort)
+        sw.WriteLine("site:" + officialSite)
         sw.Close()
     End Sub
 
@@ -272,6 +277,7 @@ Public Class MainWindow
         isConnected = False
         connectedDevice = ""
         InfoUpdate("Detecting device...")
+        ConnectionCheck(fixedComPort)
         For Each port In serialQuery.Get
             If Not isConnected And port.Item("Caption").IndexOf("Leonardo") <> -1 Then
                 comPort = port.Item("Caption").Substring(port.Item("Caption").IndexOf("(COM") + 4)
@@ -1260,7 +1266,7 @@ Public Class MainWindow
 
     Sub VisitOfficialSite_Click(sender As Object, e As RoutedEventArgs) Handles VisitOfficialSite.Click
         Dim sInfo As ProcessStartInfo = New ProcessStartInfo() With {
-            .FileName = "https://vendor.example",
+            .FileName = officialSite,
             .UseShellExecute = True
         }
 
@@ -1269,7 +1275,7 @@ Public Class MainWindow
 
     Private Sub VisitTool_Click(sender As Object, e As RoutedEventArgs) Handles VisitTool.Click
         Dim sInfo As ProcessStartInfo = New ProcessStartInfo() With {
-            .FileName = "https://vendor.example/product/mh-alpha/tool/v" + latestToolVer + ".zip",
+            .FileName = officialSite + "/product/mh-alpha/tool/v" + latestToolVer + ".zip",
         .UseShellExecute = True
         }
         Process.Start(sInfo)
@@ -1277,7 +1283,7 @@ Public Class MainWindow
 
     Sub FirmwareLoad(latestVer As String)
 
-        Dim webUri As Uri = New Uri("https://vendor.example/product/mh-alpha/firmware/OBDEZA-Alpha-v" + latestVer + ".hex")
+        Dim webUri As Uri = New Uri(officialSite + "/product/mh-alpha/firmware/OBDEZA-Alpha-v" + latestVer + ".hex")
         Me.GetWebPageAsync(webUri, "firmware\OBDEZA-Alpha-v" + latestVer + ".hex")
 
     End Sub
@@ -1285,7 +1291,7 @@ Public Class MainWindow
     Async Sub UpdateCheck()
         Dim updateInfo As String
         Dim wc As New System.Net.Http.HttpClient()
-        updateInfo = Await wc.GetStringAsync("https://vendor.example/product/mh-alpha/update.dat")
+        updateInfo = Await wc.GetStringAsync(officialSite + "/product/mh-alpha/update.dat")
 
         Dim updateList() As String = updateInfo.Split(",")
         Dim line As String
