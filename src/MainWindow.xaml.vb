@@ -19,6 +19,7 @@ Public Class MainWindow
     Dim keyQty As Integer = 21
     Dim currentChannel As Integer = 100
     Dim receivedData As String = ""
+    Dim pendingData As String = ""
     Dim isConnected As Boolean = False
     Dim connectedDevice As String = ""
     Dim initialLoading As Boolean = False
@@ -28,6 +29,7 @@ Public Class MainWindow
     Dim communicationWait As Integer
     Dim avrdudeWait As Integer = 2000
     Dim fixedComPort As String = ""
+    Dim adminMode As String = ""
     Dim officialSite As String = "https://vendor.example"
     Dim ArrayKeyButton() As Button
     Dim ArrayFunction() As String
@@ -86,6 +88,7 @@ Public Class MainWindow
                 communicationWait = configData
             End If
             If configHeader = "admin" Then
+                adminMode = configData
                 If configData = 1 Then
                     SetFlip.Visibility = Visibility.Visible
                     SetStd.Visibility = Visibility.Visible
@@ -111,6 +114,9 @@ Public Class MainWindow
         sw.WriteLine("avrWait:" & avrdudeWait)
         sw.WriteLine("comPort:" + fixedComPort)
         sw.WriteLine("site:" + officialSite)
+        If adminMode <> "" Then
+            sw.WriteLine("admin:" + adminMode)
+        End If
         sw.Close()
     End Sub
 
@@ -386,8 +392,10 @@ Public Class MainWindow
     End Sub
 
     Sub keyLoadFromDevice(ByVal source As Object, ByVal e As System.Timers.ElapsedEventArgs)
-        receivedData = ReceiveSerialData()
+        receivedData = pendingData + ReceiveSerialData()
         Dim strReceiveDatas() = Split(receivedData, vbCrLf)
+        pendingData = strReceiveDatas(strReceiveDatas.Length - 1)
+        strReceiveDatas(strReceiveDatas.Length - 1) = ""
         For Each strReceiveData In strReceiveDatas
             If strReceiveData <> "" Then
                 Application.Current.Dispatcher.BeginInvoke(
@@ -561,6 +569,7 @@ Public Class MainWindow
     Sub ReloadKeys()
         InfoUpdate("Detecting device...")
         currentChannel = 100
+        Channel.SelectedIndex = 0
         DisableComponents()
         MoveToSerialPortLoad()
     End Sub
@@ -608,6 +617,7 @@ Public Class MainWindow
             Dim strFirstLine As String = sr.ReadLine
             If strFirstLine <> targetDevice Then
                 InfoUpdate("The preset file is not for this device.")
+                sr.Close()
                 EnableComponents()
             Else
                 presetLoading = True
@@ -681,6 +691,8 @@ Public Class MainWindow
                     InfoUpdate("Wheel Speed is not defined")
                     WheelSpeedListUpdate(0)
                 End If
+                Application.Current.Dispatcher.BeginInvoke(System.Windows.Threading.DispatcherPriority.Background, New Action(
+                Sub()
                 Thread.Sleep(100)
                 Try
                     SerialPort.Write("complete" & ";")
@@ -691,6 +703,7 @@ Public Class MainWindow
                 sr.Close()
                 EnableComponents()
                 InfoUpdate(PresetList.SelectedItem.ToString() + " has been loaded.")
+                End Sub))
             End If
         End Sub)
     End Sub
@@ -732,6 +745,11 @@ Public Class MainWindow
                     If separatorIndex = -1 Then
                         leftButtonAction = 97
                     Else
+                        If Array.IndexOf(ArrayKeyName, rightButtonName) = -1 Or Array.IndexOf(ArrayKeyName, leftButtonName) = -1 Or Array.IndexOf(ArrayKeyName, middleButtonName) = -1 Then
+                            InfoUpdate(keyName + " :_ " + keyContents + " is not in this keyboard layout.")
+                            MainWindow1.IsEnabled = True
+                            Exit Sub
+                        End If
                         If rightButtonName <> "" Then
                             leftButtonAction = ArrayKeyCode(Array.IndexOf(ArrayKeyName, rightButtonName))
                         Else
@@ -1291,7 +1309,12 @@ Public Class MainWindow
     Async Sub UpdateCheck()
         Dim updateInfo As String
         Dim wc As New System.Net.Http.HttpClient()
-        updateInfo = Await wc.GetStringAsync(officialSite + "/product/mh-alpha/update.dat")
+        Try
+            updateInfo = Await wc.GetStringAsync(officialSite + "/product/mh-alpha/update.dat")
+        Catch ex As Exception
+            InfoUpdate(ex.Message)
+            Exit Sub
+        End Try
 
         Dim updateList() As String = updateInfo.Split(",")
         Dim line As String
@@ -1327,7 +1350,7 @@ Public Class MainWindow
         Dim client As New System.Net.Http.HttpClient()
         Dim response As HttpResponseMessage
         Dim responseStream As Stream
-        Dim fileStream As FileStream
+        Dim fileStream As FileStream = Nothing
         Try
             response = Await client.GetAsync(uri)
             If response.StatusCode = System.Net.HttpStatusCode.OK Then
@@ -1341,6 +1364,7 @@ Public Class MainWindow
 
             End If
         Catch ex As Exception
+            fileStream?.Close()
             InfoUpdate(ex.Message)
         End Try
 
