@@ -82,7 +82,7 @@ Public Class MainWindow
             configData = configText.Substring(configText.IndexOf(":") + 1)
             If configHeader = "keyboard" Then
                 keyboardLayout = configData
-                KeyboardLayoutList.SelectedIndex = Integer.Parse(Array.IndexOf(ArrayKeyboard, keyboardLayout))
+                KeyboardLayoutList.SelectedIndex = Array.IndexOf(ArrayKeyboard, keyboardLayout)
             End If
             If configHeader = "comWait" Then
                 communicationWait = configData
@@ -719,8 +719,6 @@ Public Class MainWindow
                     Dim leftButtonName As String
                     Dim middleButtonName As String
                     Dim rightButtonName As String
-                    Dim middleButtonActionString As String
-                    Dim rightButtonActionString As String
                     Dim separatorIndex As Integer
                     Dim keysIndex As Integer
                     Dim middleAction As Integer
@@ -741,7 +739,7 @@ Public Class MainWindow
                         End If
                     End If
 
-                    separatorIndex = Integer.Parse(Array.IndexOf(ArrayFunction, keyName))
+                    separatorIndex = Array.IndexOf(ArrayFunction, keyName)
                     If separatorIndex = -1 Then
                         leftButtonAction = 97
                     Else
@@ -769,14 +767,11 @@ Public Class MainWindow
                     Try
                         keysIndex = currentChannel + separatorIndex
                         InfoUpdate(keysIndex)
-
-                        middleButtonActionString = middleAction
-                        rightButtonActionString = rightAction
                         SerialPort.Write(keysIndex.ToString() + leftButtonAction.ToString() + ";")
                         keysIndex = currentChannel + separatorIndex + 50
-                        SerialPort.Write(keysIndex.ToString() + middleButtonActionString.ToString() + ";")
+                        SerialPort.Write(keysIndex.ToString() + middleAction.ToString() + ";")
                         keysIndex = currentChannel + separatorIndex + 300
-                        SerialPort.Write(keysIndex.ToString() + rightButtonActionString.ToString() + ";")
+                        SerialPort.Write(keysIndex.ToString() + rightAction.ToString() + ";")
 
                     Catch ex As Exception
                         InfoUpdate(ex.Message)
@@ -1158,9 +1153,8 @@ Public Class MainWindow
                     Dim keysIndex As Integer
                     MainWindow1.IsEnabled = False
                     keysIndex = currentChannel + index
-                    Dim conLeftActionStr As String = comboBoxSelected
                     Try
-                        SerialPort.Write(keysIndex.ToString() + conLeftActionStr + ";")
+                        SerialPort.Write(keysIndex.ToString() + comboBoxSelected.ToString() + ";")
                         If index = 43 Then
                             senseFwd.SelectedIndex = comboBoxSelected
                         End If
@@ -1208,9 +1202,8 @@ Public Class MainWindow
                     MainWindow1.IsEnabled = False
 
                     keysIndex = currentChannel + 42
-                    Dim conLeftActionStr As String = comboBoxSelected
                     Try
-                        SerialPort.Write(keysIndex.ToString() + conLeftActionStr + ";")
+                        SerialPort.Write(keysIndex.ToString() + comboBoxSelected.ToString() + ";")
                         WheelSpeedList.SelectedIndex = comboBoxSelected
                     Catch ex As Exception
                         InfoUpdate(ex.Message)
@@ -1246,9 +1239,8 @@ Public Class MainWindow
                     Dim keysIndex As Integer
                     MainWindow1.IsEnabled = False
                     keysIndex = currentChannel + 47
-                    Dim conLeftActionStr As String = comboBoxSelected
                     Try
-                        SerialPort.Write(keysIndex.ToString() + conLeftActionStr + ";")
+                        SerialPort.Write(keysIndex.ToString() + comboBoxSelected.ToString() + ";")
                         StickList.SelectedIndex = comboBoxSelected
                     Catch ex As Exception
                         InfoUpdate(ex.Message)
