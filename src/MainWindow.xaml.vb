@@ -480,30 +480,30 @@ Public Class MainWindow
     End Sub
 
     Sub KeySubstitution(index As Integer, keyCode As Integer)
-        Dim leftButtonActionString As String
-        Dim rightButtonActionString As String
-        Dim keyString As String
+        Dim assignedKeys As String
+        Dim newKeyName As String
+        Dim buttonLabel As String
         Dim ConverterForFontSize As New FontSizeConverter
 
         If index < 50 Then
             ArrayKeyButton(index).FontSize = CDbl(ConverterForFontSize.ConvertFromString("14px"))
             If keyCode > 0 Then
-                keyString = ArrayKeyButton(index).Name.Substring(3)
-                leftButtonActionString = ArrayKeyName(Array.IndexOf(ArrayKeyCode, keyCode.ToString()))
-                ArrayKeyButton(index).Content = keyString + " :_ " + leftButtonActionString
+                buttonLabel = ArrayKeyButton(index).Name.Substring(3)
+                assignedKeys = ArrayKeyName(Array.IndexOf(ArrayKeyCode, keyCode.ToString()))
+                ArrayKeyButton(index).Content = buttonLabel + " :_ " + assignedKeys
             Else
                 If index < ArrayFunction.Length Then
-                    keyString = ArrayKeyButton(index).Name.Substring(3)
-                    ArrayKeyButton(index).Content = keyString + " :_ "
+                    buttonLabel = ArrayKeyButton(index).Name.Substring(3)
+                    ArrayKeyButton(index).Content = buttonLabel + " :_ "
                 End If
             End If
         Else
             If index >= 50 And index < 300 Then
                 If keyCode > 0 Then
-                    keyString = ArrayKeyButton(index - 50).Name.Substring(3)
-                    leftButtonActionString = ArrayKeyButton(index - 50).Content.Substring(ArrayKeyButton(index - 50).Content.IndexOf(" :_ ") + 4)
-                    Dim rightButtonActionNewString As String = ArrayKeyName(Array.IndexOf(ArrayKeyCode, keyCode.ToString()))
-                    ArrayKeyButton(index - 50).Content = keyString + " :_ " + rightButtonActionNewString + " + " + leftButtonActionString
+                    buttonLabel = ArrayKeyButton(index - 50).Name.Substring(3)
+                    assignedKeys = ArrayKeyButton(index - 50).Content.Substring(ArrayKeyButton(index - 50).Content.IndexOf(" :_ ") + 4)
+                    newKeyName = ArrayKeyName(Array.IndexOf(ArrayKeyCode, keyCode.ToString()))
+                    ArrayKeyButton(index - 50).Content = buttonLabel + " :_ " + newKeyName + " + " + assignedKeys
                 End If
             End If
         End If
@@ -511,31 +511,31 @@ Public Class MainWindow
         If (index >= 300) Then
             If keyCode > 0 Then
                 ArrayKeyButton(index - 300).FontSize = CDbl(ConverterForFontSize.ConvertFromString("9px"))
-                keyString = ArrayKeyButton(index - 300).Name.Substring(3)
-                leftButtonActionString = ArrayKeyButton(index - 300).Content.Substring(ArrayKeyButton(index - 300).Content.IndexOf(" :_ ") + 4)
-                rightButtonActionString = ArrayKeyName(Array.IndexOf(ArrayKeyCode, keyCode.ToString()))
-                If leftButtonActionString.IndexOf(" + ") <> -1 Then
-                    leftButtonActionString = leftButtonActionString.Substring(0, leftButtonActionString.IndexOf(" + ")) + " + " + rightButtonActionString + " + " + leftButtonActionString.Substring(leftButtonActionString.IndexOf(" + ") + 3)
+                buttonLabel = ArrayKeyButton(index - 300).Name.Substring(3)
+                assignedKeys = ArrayKeyButton(index - 300).Content.Substring(ArrayKeyButton(index - 300).Content.IndexOf(" :_ ") + 4)
+                newKeyName = ArrayKeyName(Array.IndexOf(ArrayKeyCode, keyCode.ToString()))
+                If assignedKeys.IndexOf(" + ") <> -1 Then
+                    assignedKeys = assignedKeys.Substring(0, assignedKeys.IndexOf(" + ")) + " + " + newKeyName + " + " + assignedKeys.Substring(assignedKeys.IndexOf(" + ") + 3)
                 End If
-                ArrayKeyButton(index - 300).Content = keyString + " :_ " + leftButtonActionString
+                ArrayKeyButton(index - 300).Content = buttonLabel + " :_ " + assignedKeys
             End If
         End If
 
     End Sub
 
-    Sub StickSensitivity(targetComboBox As ComboBox, keyCode As Integer)
-        If keyCode > 8 Then
+    Sub StickSensitivity(targetComboBox As ComboBox, receivedValue As Integer)
+        If receivedValue > 8 Then
             targetComboBox.SelectedIndex = 4
         Else
-            targetComboBox.SelectedIndex = keyCode
+            targetComboBox.SelectedIndex = receivedValue
         End If
     End Sub
 
-    Sub StickEmulateSelect(targetComboBox As ComboBox, keyCode As Integer)
-        If keyCode > 2 Then
+    Sub StickEmulateSelect(targetComboBox As ComboBox, receivedValue As Integer)
+        If receivedValue > 2 Then
             targetComboBox.SelectedIndex = 0
         Else
-            targetComboBox.SelectedIndex = keyCode
+            targetComboBox.SelectedIndex = receivedValue
         End If
     End Sub
 
@@ -715,75 +715,75 @@ Public Class MainWindow
                 If SerialPort.IsOpen = False Then
                     InfoUpdate("No connection")
                 Else
-                    Dim leftButtonAction As Integer = 0
-                    Dim leftButtonName As String
-                    Dim middleButtonName As String
-                    Dim rightButtonName As String
-                    Dim separatorIndex As Integer
+                    Dim firstKeyCode As Integer = 0
+                    Dim secondKey As String
+                    Dim thirdKey As String
+                    Dim firstKey As String
+                    Dim buttonIndex As Integer
                     Dim keysIndex As Integer
-                    Dim middleAction As Integer
-                    Dim rightAction As Integer
+                    Dim secondKeyCode As Integer
+                    Dim thirdKeyCode As Integer
                     MainWindow1.IsEnabled = False
 
                     If keyContents.IndexOf(" + ") = -1 Then
-                        rightButtonName = keyContents
-                        leftButtonName = ""
-                        middleButtonName = ""
+                        firstKey = keyContents
+                        secondKey = ""
+                        thirdKey = ""
                     Else
-                        rightButtonName = keyContents.Substring(keyContents.IndexOf(" + ") + 3)
-                        leftButtonName = keyContents.Substring(0, keyContents.IndexOf(" + "))
-                        middleButtonName = ""
-                        If rightButtonName.IndexOf(" + ") <> -1 Then
-                            middleButtonName = rightButtonName.Substring(0, rightButtonName.IndexOf(" + "))
-                            rightButtonName = rightButtonName.Substring(rightButtonName.IndexOf(" + ") + 3)
+                        firstKey = keyContents.Substring(keyContents.IndexOf(" + ") + 3)
+                        secondKey = keyContents.Substring(0, keyContents.IndexOf(" + "))
+                        thirdKey = ""
+                        If firstKey.IndexOf(" + ") <> -1 Then
+                            thirdKey = firstKey.Substring(0, firstKey.IndexOf(" + "))
+                            firstKey = firstKey.Substring(firstKey.IndexOf(" + ") + 3)
                         End If
                     End If
 
-                    separatorIndex = Array.IndexOf(ArrayFunction, keyName)
-                    If separatorIndex = -1 Then
-                        leftButtonAction = 97
+                    buttonIndex = Array.IndexOf(ArrayFunction, keyName)
+                    If buttonIndex = -1 Then
+                        firstKeyCode = 97
                     Else
-                        If Array.IndexOf(ArrayKeyName, rightButtonName) = -1 Or Array.IndexOf(ArrayKeyName, leftButtonName) = -1 Or Array.IndexOf(ArrayKeyName, middleButtonName) = -1 Then
+                        If Array.IndexOf(ArrayKeyName, firstKey) = -1 Or Array.IndexOf(ArrayKeyName, secondKey) = -1 Or Array.IndexOf(ArrayKeyName, thirdKey) = -1 Then
                             InfoUpdate(keyName + " :_ " + keyContents + " is not in this keyboard layout.")
                             MainWindow1.IsEnabled = True
                             Exit Sub
                         End If
-                        If rightButtonName <> "" Then
-                            leftButtonAction = ArrayKeyCode(Array.IndexOf(ArrayKeyName, rightButtonName))
+                        If firstKey <> "" Then
+                            firstKeyCode = ArrayKeyCode(Array.IndexOf(ArrayKeyName, firstKey))
                         Else
-                            leftButtonAction = 0
+                            firstKeyCode = 0
                         End If
-                        If leftButtonName <> "" Then
-                            middleAction = ArrayKeyCode(Array.IndexOf(ArrayKeyName, leftButtonName))
+                        If secondKey <> "" Then
+                            secondKeyCode = ArrayKeyCode(Array.IndexOf(ArrayKeyName, secondKey))
                         Else
-                            middleAction = 0
+                            secondKeyCode = 0
                         End If
-                        If middleButtonName <> "" Then
-                            rightAction = ArrayKeyCode(Array.IndexOf(ArrayKeyName, middleButtonName))
+                        If thirdKey <> "" Then
+                            thirdKeyCode = ArrayKeyCode(Array.IndexOf(ArrayKeyName, thirdKey))
                         Else
-                            rightAction = 0
+                            thirdKeyCode = 0
                         End If
                     End If
                     Try
-                        keysIndex = currentChannel + separatorIndex
+                        keysIndex = currentChannel + buttonIndex
                         InfoUpdate(keysIndex)
-                        SerialPort.Write(keysIndex.ToString() + leftButtonAction.ToString() + ";")
-                        keysIndex = currentChannel + separatorIndex + 50
-                        SerialPort.Write(keysIndex.ToString() + middleAction.ToString() + ";")
-                        keysIndex = currentChannel + separatorIndex + 300
-                        SerialPort.Write(keysIndex.ToString() + rightAction.ToString() + ";")
+                        SerialPort.Write(keysIndex.ToString() + firstKeyCode.ToString() + ";")
+                        keysIndex = currentChannel + buttonIndex + 50
+                        SerialPort.Write(keysIndex.ToString() + secondKeyCode.ToString() + ";")
+                        keysIndex = currentChannel + buttonIndex + 300
+                        SerialPort.Write(keysIndex.ToString() + thirdKeyCode.ToString() + ";")
 
                     Catch ex As Exception
                         InfoUpdate(ex.Message)
                     End Try
                     Thread.Sleep(20)
                     Try
-                        KeySubstitution(separatorIndex, leftButtonAction)
-                        If leftButtonName <> "" Then
-                            KeySubstitution(separatorIndex + 50, middleAction)
+                        KeySubstitution(buttonIndex, firstKeyCode)
+                        If secondKey <> "" Then
+                            KeySubstitution(buttonIndex + 50, secondKeyCode)
                         End If
-                        If middleButtonName <> "" Then
-                            KeySubstitution(separatorIndex + 300, rightAction)
+                        If thirdKey <> "" Then
+                            KeySubstitution(buttonIndex + 300, thirdKeyCode)
                         End If
 
                         If Not presetLoading Then
@@ -858,9 +858,9 @@ Public Class MainWindow
     End Sub
 
     Private Sub Button_Click(sender As Object, e As RoutedEventArgs)
-        Dim buttonName As String = CType(sender, Button).Content
-        Dim keyName As String = buttonName.Substring(0, buttonName.IndexOf(" :_ "))
-        Dim contents As String = buttonName.Substring(buttonName.IndexOf(" :_ ") + 4)
+        Dim buttonContent As String = CType(sender, Button).Content
+        Dim keyName As String = buttonContent.Substring(0, buttonContent.IndexOf(" :_ "))
+        Dim contents As String = buttonContent.Substring(buttonContent.IndexOf(" :_ ") + 4)
         Dim firstKey As String
         Dim secondKey As String
         Dim thirdKey As String
@@ -894,7 +894,7 @@ Public Class MainWindow
     End Sub
 
     Function DuplicationCheck(currentKeyName As String, currentContent As String)
-        Dim keyName As String
+        Dim buttonContent As String
         Dim keyContents As String
         Dim keyName_1stkey As String
         Dim keyName_2ndkey As String
@@ -905,9 +905,9 @@ Public Class MainWindow
 
         Dim valid As Boolean = True
         For i As Integer = 0 To ArrayKeyButton.Length - 1
-            keyName = ArrayKeyButton(i).Content
-            Dim buttonKeyName As String = keyName.Substring(0, keyName.IndexOf(" :_ "))
-            keyContents = keyName.Substring(keyName.IndexOf(" :_ ") + 4)
+            buttonContent = ArrayKeyButton(i).Content
+            Dim buttonKeyName As String = buttonContent.Substring(0, buttonContent.IndexOf(" :_ "))
+            keyContents = buttonContent.Substring(buttonContent.IndexOf(" :_ ") + 4)
             If keyContents.IndexOf(" + ") = -1 Then
                 keyName_1stkey = keyContents
                 keyName_2ndkey = ""
