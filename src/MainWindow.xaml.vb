@@ -1080,9 +1080,9 @@ Public Class MainWindow
 
         Thread.Sleep(avrdudeWait)
 
-        Dim newonPort() As String = SerialPort.GetPortNames
+        Dim portsAfterReset() As String = SerialPort.GetPortNames
 
-        For Each port As String In newonPort
+        For Each port As String In portsAfterReset
             If Not oldPort.Contains(port) Then
                 newPort = port
                 Exit For
@@ -1095,14 +1095,14 @@ Public Class MainWindow
         updateBat.Close()
 
         Process.Start("update.bat")
-        MoveToFirmwareUpdate2()
+        MoveToFirmwareUpdateFinish()
 
     End Sub
 
-    Sub MoveToFirmwareUpdate2()
+    Sub MoveToFirmwareUpdateFinish()
         Try
             LoadTimer = New Timers.Timer(1000)
-            AddHandler LoadTimer.Elapsed, AddressOf FirmwareUpdate2
+            AddHandler LoadTimer.Elapsed, AddressOf FirmwareUpdateFinish
             LoadTimer.AutoReset = False
             LoadTimer.Enabled = True
         Catch ex As Exception
@@ -1110,7 +1110,7 @@ Public Class MainWindow
         End Try
     End Sub
 
-    Sub FirmwareUpdate2()
+    Sub FirmwareUpdateFinish()
         Thread.Sleep(10000)
         Application.Current.Dispatcher.BeginInvoke(
         Sub()
@@ -1300,9 +1300,9 @@ Public Class MainWindow
 
     Async Sub UpdateCheck()
         Dim updateInfo As String
-        Dim wc As New System.Net.Http.HttpClient()
+        Dim client As New System.Net.Http.HttpClient()
         Try
-            updateInfo = Await wc.GetStringAsync(officialSite + "/product/mh-alpha/update.dat")
+            updateInfo = Await client.GetStringAsync(officialSite + "/product/mh-alpha/update.dat")
         Catch ex As Exception
             InfoUpdate(ex.Message)
             Exit Sub
